@@ -79,7 +79,6 @@ Friend Class cls_PelnotraCommonFunction
         Dim rg As New Region(gp)
 
         lbl.Region = rg
-        rg.Dispose()
     End Sub
 
     ' ================================================================================================================

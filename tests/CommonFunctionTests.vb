@@ -97,4 +97,13 @@ Public Class CommonFunctionTests
         Assert.Equal({"顧客登録"}, titles)
     End Sub
 
+    <Fact>
+    Public Sub SetRegionToLabel_RoundsTheCorners()
+        Using lbl As New Label With {.Width = 100, .Height = 30}
+            cf.SetRegionToLabel(lbl)
+            Assert.True(lbl.Region.IsVisible(50, 15))
+            Assert.False(lbl.Region.IsVisible(0, 0))
+        End Using
+    End Sub
+
 End Class
