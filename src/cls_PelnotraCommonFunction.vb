@@ -421,6 +421,8 @@ Friend Class cls_PelnotraCommonFunction
 
         End If
 
+        ' 1100 * 0.1 / 1.1 is 99.99999999999999 in doubles: drop such binary noise before rounding.
+        rtWk = Math.Round(rtWk, 10)
         rtWk = Calc_端数処理(rtWk, int端数処理)
 
         ' The value is already whole after rounding; a result outside the Integer range throws
