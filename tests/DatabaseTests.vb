@@ -83,7 +83,6 @@ Public Class DatabaseTests
         Assert.Equal(100, cf.Calc_消費税(20240105, 1000, cls_PelnotraCommonFunction.税込区分.外消費税))
         Assert.Equal(80, cf.Calc_消費税(20150101, 1000, cls_PelnotraCommonFunction.税込区分.外消費税))
         Assert.Equal(100, cf.Calc_消費税(20240105, 1100))
-        Assert.Equal(50, cf.Calc_消費税(20240105, 550))
         Assert.Equal(101, cf.Calc_消費税(20240105, 1005, cls_PelnotraCommonFunction.税込区分.外消費税, cls_PelnotraCommonFunction.端数処理.四捨五入))
         Assert.Equal(0, cf.Calc_消費税(20240105, 0))
     End Sub

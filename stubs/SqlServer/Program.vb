@@ -41,6 +41,7 @@ Module Program
                 Do While payload IsNot Nothing
                     Dim answer As New MemoryStream
                     Dim w As New BinaryWriter(answer, Encoding.Unicode)
+                    Dim headers As Integer = BitConverter.ToInt32(payload, 0) ' ALL_HEADERS length, for a batch or a transaction request
                     Select Case msgType
                         Case &H12 : WritePreLogin(w)
                         Case &H10
@@ -51,9 +52,9 @@ Module Program
                             w.Write(CByte(1)) : w.Write(New Byte() {&H74, 0, 0, 4}) : w.Write(BVarChar("SQLite")) : w.Write(1)
                             Done(w, 0, 0)
                         Case &H1
-                            RunBatch(w, db, Encoding.Unicode.GetString(payload, BitConverter.ToInt32(payload, 0), payload.Length - BitConverter.ToInt32(payload, 0)))
+                            RunBatch(w, db, Encoding.Unicode.GetString(payload, headers, payload.Length - headers))
                         Case &HE
-                            Dim request As Short = BitConverter.ToInt16(payload, BitConverter.ToInt32(payload, 0))
+                            Dim request As Short = BitConverter.ToInt16(payload, headers)
                             Dim descriptor As Byte() = {8, 1, 0, 0, 0, 0, 0, 0, 0}
                             Select Case request
                                 Case 5 : Execute(db, "BEGIN") : EnvChange(w, 8, descriptor, {0})
