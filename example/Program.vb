@@ -6,6 +6,7 @@ Module Program
         Dim cf As New cls_PelnotraCommonFunction
         Dim amount As Double
         Dim day As Date
+        Dim slashed As String
 
         Console.OutputEncoding = New Text.UTF8Encoding(False)
         cf.ConectionString = args(0)
@@ -13,12 +14,13 @@ Module Program
             Console.WriteLine("金額が正しくありません: " & args(2))
             Return 1
         End If
-        If Not cf.IsDateEx(cf.LongToDate(args(1)), day) Then
+        slashed = cf.LongToDate(args(1))
+        If Not cf.IsDateEx(slashed, day) Then
             Console.WriteLine("日付が正しくありません: " & args(1))
             Return 1
         End If
 
-        Console.WriteLine("日付     : " & cf.LongToDate(args(1)) & " (" & cf.WarekiFormat(day, "ggy年M月d日") & ")")
+        Console.WriteLine("日付     : " & slashed & " (" & cf.WarekiFormat(day, "ggy年M月d日") & ")")
         Console.WriteLine("外消費税 : " & cf.Calc_消費税(CInt(args(1)), amount, cls_PelnotraCommonFunction.税込区分.外消費税))
         Console.WriteLine("内消費税 : " & cf.Calc_消費税(CInt(args(1)), amount, cls_PelnotraCommonFunction.税込区分.内消費税))
         Return 0
