@@ -453,7 +453,7 @@ Friend Class cls_PelnotraCommonFunction
                     rtWk = Fix(dbl数値)
                 Case 端数処理.切上
                     '切上
-                    rtWk = Fix(dbl数値 + 0.9)
+                    rtWk = Math.Ceiling(dbl数値)
                 Case Else
                     '四捨五入
                     rtWk = Fix(dbl数値 + 0.5)
@@ -467,7 +467,7 @@ Friend Class cls_PelnotraCommonFunction
                     rtWk = Fix(dbl数値)
                 Case 端数処理.切上
                     '切上
-                    rtWk = Fix(dbl数値 - 0.9)
+                    rtWk = Math.Floor(dbl数値)
                 Case Else
                     '四捨五入
                     rtWk = Fix(dbl数値 - 0.5)

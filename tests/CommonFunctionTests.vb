@@ -49,8 +49,8 @@ Public Class CommonFunctionTests
         Assert.Equal(-3.0, cf.Calc_端数処理(-2.5, cls_PelnotraCommonFunction.端数処理.四捨五入))
         Assert.Equal(2.0, cf.Calc_端数処理(2.7, cls_PelnotraCommonFunction.端数処理.切捨))
         Assert.Equal(-2.0, cf.Calc_端数処理(-2.7, cls_PelnotraCommonFunction.端数処理.切捨))
-        Assert.Equal(3.0, cf.Calc_端数処理(2.3, cls_PelnotraCommonFunction.端数処理.切上))
-        Assert.Equal(-3.0, cf.Calc_端数処理(-2.3, cls_PelnotraCommonFunction.端数処理.切上))
+        Assert.Equal(3.0, cf.Calc_端数処理(2.05, cls_PelnotraCommonFunction.端数処理.切上))
+        Assert.Equal(-3.0, cf.Calc_端数処理(-2.05, cls_PelnotraCommonFunction.端数処理.切上))
     End Sub
 
     <Fact>
