@@ -239,6 +239,7 @@ Friend Class cls_PelnotraCommonFunction
             Throw ex
         Finally
             If Not IsNothing(CurTrn) Then CurTrn = Nothing
+            If Not IsNothing(cn) Then cn.Close()
             If Not IsNothing(cn) Then cn = Nothing
         End Try
 
@@ -514,20 +515,23 @@ Friend Class cls_PelnotraCommonFunction
         cm = New SqlCommand(strSQL, cn)
         cn.Open()
 
-        dr = cm.ExecuteReader()
-        If dr.Read() Then
-            ' The column holds a percentage, so 10 becomes 0.10.
-            intRet = dr("税No1") / 100
-        Else
-            MsgBox("税率が見つかりません[計算日=" & lng計算日, MsgBoxStyle.Information, "エラー")
-            intRet = 0
-        End If
+        Try
+            dr = cm.ExecuteReader()
+            If dr.Read() Then
+                ' The column holds a percentage, so 10 becomes 0.10.
+                intRet = dr("税No1") / 100
+            Else
+                MsgBox("税率が見つかりません[計算日=" & lng計算日, MsgBoxStyle.Information, "エラー")
+                intRet = 0
+            End If
 
-        dr.Close()
-        cm.Dispose()
-
-        cn.Close()
-        cn.Dispose()
+            dr.Close()
+            cm.Dispose()
+        Finally
+            ' Closing the connection also releases a reader left open by an error.
+            cn.Close()
+            cn.Dispose()
+        End Try
 
         Return intRet
 
