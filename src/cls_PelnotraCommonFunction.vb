@@ -422,8 +422,6 @@ Friend Class cls_PelnotraCommonFunction
 
         End If
 
-        ' 1100 * 0.1 / 1.1 is 99.99999999999999 in doubles: drop such binary noise before rounding.
-        rtWk = Math.Round(rtWk, 10)
         rtWk = Calc_端数処理(rtWk, int端数処理)
 
         ' The value is already whole after rounding; a result outside the Integer range throws
@@ -443,6 +441,9 @@ Friend Class cls_PelnotraCommonFunction
     Public Function Calc_端数処理(ByVal dbl数値 As Double, ByVal int端数処理 As 端数処理) As Double
 
         Dim rtWk As Double
+
+        ' 1100 * 0.1 / 1.1 is 99.99999999999999 in doubles: drop such binary noise before rounding.
+        dbl数値 = Math.Round(dbl数値, 10)
 
         ' Negative values are rounded away from zero just as positive ones are, e.g. -2.5 rounds
         ' to -3 and 2.5 to 3; truncation goes toward zero either way.
