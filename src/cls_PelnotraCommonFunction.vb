@@ -239,7 +239,7 @@ Friend Class cls_PelnotraCommonFunction
             Throw ex
         Finally
             If Not IsNothing(CurTrn) Then CurTrn = Nothing
-            If Not IsNothing(cn) Then cn.Close()
+            cn.Close()
             If Not IsNothing(cn) Then cn = Nothing
         End Try
 
