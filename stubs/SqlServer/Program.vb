@@ -12,9 +12,7 @@ Module Program
             Using cn As New SqliteConnection("Data Source=" & dbFile)
                 cn.Open()
                 For i As Integer = 2 To args.Length - 1
-                    Using cm As New SqliteCommand(File.ReadAllText(args(i)), cn)
-                        cm.ExecuteNonQuery()
-                    End Using
+                    Execute(cn, File.ReadAllText(args(i)))
                 Next
             End Using
         End If
