@@ -347,20 +347,20 @@ Friend Class cls_PelnotraCommonFunction
     '-------------------------------------------------------------------------------
     Public Function Get_年齢(ByVal dt生年月日 As Date, ByVal intMode As EN_年齢) As String
         Dim intTmp As Integer
-        Dim lngDtTmp As Date
+        Dim dtToday As Date
 
         Dim rtn As String = String.Empty
 
         ' Ver2.5(No.1188) Staart
-        lngDtTmp = DateAndTime.Now.Date
+        dtToday = DateAndTime.Now.Date
         ' Any other mode value returns an empty string.
         Select Case intMode
             Case EN_年齢.年齢_歳のみ
-                intTmp = DateAndTime.DateDiff(DateInterval.Year, dt生年月日, lngDtTmp)
+                intTmp = DateAndTime.DateDiff(DateInterval.Year, dt生年月日, dtToday)
                 ' DateDiff by year counts calendar-year changes, so one is taken off while this
                 ' year's birthday is still ahead. Born 2000-12-01, on 2024-06-01: 24, and 0601 <
                 ' 1201, so the result is 23.
-                If CInt(lngDtTmp.ToString("MMdd")) < CInt(dt生年月日.ToString("MMdd")) Then
+                If CInt(dtToday.ToString("MMdd")) < CInt(dt生年月日.ToString("MMdd")) Then
                     intTmp = intTmp - 1               ' Ver2.5 No.1188
                 End If
                 rtn = intTmp.ToString
@@ -368,8 +368,8 @@ Friend Class cls_PelnotraCommonFunction
                 ' This counts month changes, takes one off if the birth day of the month is not
                 ' yet reached, then Mod 12 keeps only the months past the last full year (0 to
                 ' 11). Born 2020-01-20, on 2024-03-10: 50, then 49, then 1.
-                intTmp = DateAndTime.DateDiff(DateInterval.Month, dt生年月日, lngDtTmp)
-                If CInt(lngDtTmp.ToString("dd")) < CInt(dt生年月日.ToString("dd")) Then
+                intTmp = DateAndTime.DateDiff(DateInterval.Month, dt生年月日, dtToday)
+                If CInt(dtToday.ToString("dd")) < CInt(dt生年月日.ToString("dd")) Then
                     intTmp = intTmp - 1
                 End If
                 intTmp = intTmp Mod 12
@@ -399,7 +399,7 @@ Friend Class cls_PelnotraCommonFunction
 
 
         Dim rtWk As Double
-        Dim rtnAmoutnt As Integer
+        Dim rtnAmount As Integer
 
         ' The rate is looked up even when the amount is zero. It is 0 when no rate row exists or
         ' the connection string is blank, which makes the tax 0.
@@ -426,9 +426,9 @@ Friend Class cls_PelnotraCommonFunction
 
         ' The value is already whole after rounding; a result outside the Integer range throws
         ' OverflowException here.
-        rtnAmoutnt = CInt(rtWk)
+        rtnAmount = CInt(rtWk)
 
-        Return rtnAmoutnt
+        Return rtnAmount
 
     End Function
 
@@ -490,7 +490,7 @@ Friend Class cls_PelnotraCommonFunction
     Private Function Get_税率(ByVal lng計算日 As Long) As Double
 
         Dim strSQL As String = ""
-        Dim intRet As Double
+        Dim dblRet As Double
 
         Dim cm As SqlCommand
         Dim cn As SqlConnection
@@ -520,10 +520,10 @@ Friend Class cls_PelnotraCommonFunction
             dr = cm.ExecuteReader()
             If dr.Read() Then
                 ' The column holds a percentage, so 10 becomes 0.10.
-                intRet = dr("税No1") / 100
+                dblRet = dr("税No1") / 100
             Else
                 MsgBox("税率が見つかりません[計算日=" & lng計算日, MsgBoxStyle.Information, "エラー")
-                intRet = 0
+                dblRet = 0
             End If
 
             dr.Close()
@@ -534,7 +534,7 @@ Friend Class cls_PelnotraCommonFunction
             cn.Dispose()
         End Try
 
-        Return intRet
+        Return dblRet
 
     End Function
 
