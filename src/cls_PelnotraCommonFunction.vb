@@ -71,9 +71,9 @@ Friend Class cls_PelnotraCommonFunction
         '右上角
         gp.AddArc(New Rectangle(lbl.Width - 10, 0, 10, 10), -90, 90)
         '右下角
-        gp.AddArc(New Rectangle(lbl.Width - 10, lbl.Height - 5 - 5, 10, 10), 0, 90)
+        gp.AddArc(New Rectangle(lbl.Width - 10, lbl.Height - 10, 10, 10), 0, 90)
         '左下角
-        gp.AddArc(New Rectangle(0, lbl.Height - 5 - 5, 10, 10), 90, 90)
+        gp.AddArc(New Rectangle(0, lbl.Height - 10, 10, 10), 90, 90)
 
         gp.CloseFigure()
         Dim rg As New Region(gp)
