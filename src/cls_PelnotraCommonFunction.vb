@@ -50,9 +50,7 @@ Friend Class cls_PelnotraCommonFunction
     End Property
 
     Public Function ShowErrMsg(ByVal ex As Exception, ByVal strMsg As String, ByVal strTitle As String) As DialogResult
-        Dim rtn As DialogResult
-        rtn = MessageBox.Show(strMsg & vbCrLf & "[" & ex.Message & "]", strTitle, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-        Return rtn
+        Return MessageBox.Show(strMsg & vbCrLf & "[" & ex.Message & "]", strTitle, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
     End Function
 
     '=============================================================================
