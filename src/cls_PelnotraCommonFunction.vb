@@ -226,7 +226,6 @@ Friend Class cls_PelnotraCommonFunction
             CurTrn.Commit()
             CurTrn.Dispose()
 
-            cn.Close()
             blnRet = True
         Catch ex As Exception
             ' ロールバック
